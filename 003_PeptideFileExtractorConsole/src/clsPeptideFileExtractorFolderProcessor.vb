@@ -519,6 +519,10 @@ Public Class clsPeptideFileExtractorFolderProcessor
                 Exit Try
             End If
 
+            If Not LoadParameterFileSettings(strParameterFilePath) Then
+                Exit Try
+            End If
+
             Try
                 diFolderInfo = New System.IO.DirectoryInfo(strInputFolderPath)
 

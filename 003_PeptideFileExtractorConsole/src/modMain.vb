@@ -17,7 +17,7 @@ Module modMain
 
 	Private mDatasetNameFilter As String
 
-	Private mFileExtractorOptions As PeptideFileExtractor.clsPeptideFileExtractorFolderProcessor.udtFileExtractorOptionsType
+	Private mFileExtractorOptions As clsPeptideFileExtractorFolderProcessor.udtFileExtractorOptionsType
 	Private mSkipIfExistingSynopsisFileFound As Boolean
 	Private mQuietMode As Boolean
 
@@ -128,13 +128,13 @@ Module modMain
 				If mParameterFilePath Is Nothing Then mParameterFilePath = String.Empty
 
 				If mRecurseFolders Then
-					If objPeptideFileExtractor.ProcessAndRecurseFolders(mInputFolderPath, mRecurseFoldersMaxLevels) Then
+					If objPeptideFileExtractor.ProcessAndRecurseFolders(mInputFolderPath, mAlternateOutputFolderPath, mParameterFilePath, mRecurseFoldersMaxLevels) Then
 						intReturnCode = 0
 					Else
 						intReturnCode = CInt(objPeptideFileExtractor.ErrorCode)
 					End If
 				Else
-					If objPeptideFileExtractor.ProcessFoldersWildcard(mInputFolderPath) Then
+					If objPeptideFileExtractor.ProcessFoldersWildcard(mInputFolderPath, mAlternateOutputFolderPath, mParameterFilePath) Then
 						intReturnCode = 0
 					Else
 						intReturnCode = CInt(objPeptideFileExtractor.ErrorCode)
@@ -172,6 +172,8 @@ Module modMain
 		Try
 			' Make sure no invalid parameters are present
 			If objParseCommandLine.InvalidParametersPresent(strValidParameters, False) Then
+				' /Q still applies to the syntax shown for an invalid switch
+				mQuietMode = objParseCommandLine.RetrieveValueForParameter("Q", strValue, False)
 				Return False
 			Else
 				With objParseCommandLine
