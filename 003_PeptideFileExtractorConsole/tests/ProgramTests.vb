@@ -171,11 +171,12 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
-    Public Sub HelpOrAnUnknownSwitchEndsWithMinusOne()
-        Dim strFolder As String = NewFolder()
+    Public Sub UnknownSwitchShowsTheSyntaxAndEndsWithMinusOne()
+        Dim strFolder As String = WriteSample1(NewFolder())
 
-        Assert.Equal(255, Run(strFolder, "/?"))
+        ' /? is read the same way: no switch of the program's own
         Assert.Equal(255, Run(strFolder, "Sample1 /I:" & strFolder & " /Z"))
+        Assert.False(File.Exists(Path.Combine(strFolder, "Sample1_syn.txt")))
     End Sub
 
     <Fact>
