@@ -111,16 +111,16 @@ Public MustInherit Class clsProcessFoldersBaseClass
     ''' the folder itself.
     ''' </summary>
     Public Function ProcessFoldersWildcard(ByVal strInputFolderPath As String, ByVal strOutputFolderAlternatePath As String, ByVal strParameterFilePath As String) As Boolean
-        Dim strFolderName As String = Path.GetFileName(strInputFolderPath.TrimEnd(Path.DirectorySeparatorChar))
+        Dim strFolderPath As String = Path.GetFullPath(strInputFolderPath).TrimEnd(Path.DirectorySeparatorChar)
+        Dim strFolderName As String = Path.GetFileName(strFolderPath)
         Dim blnSuccess As Boolean = True
 
         If strFolderName.IndexOfAny(New Char() {"*"c, "?"c}) < 0 Then
             Return ProcessFolder(strInputFolderPath, strOutputFolderAlternatePath, strParameterFilePath, True)
         End If
 
-        Dim diParentFolder As New DirectoryInfo(Path.GetDirectoryName(Path.GetFullPath(strInputFolderPath.TrimEnd(Path.DirectorySeparatorChar))))
-        Dim diMatches() As DirectoryInfo = New DirectoryInfo() {}
-        If diParentFolder.Exists Then diMatches = diParentFolder.GetDirectories(strFolderName)
+        Dim diParentFolder As New DirectoryInfo(Path.GetDirectoryName(strFolderPath))
+        Dim diMatches() As DirectoryInfo = If(diParentFolder.Exists, diParentFolder.GetDirectories(strFolderName), New DirectoryInfo() {})
 
         If diMatches.Length = 0 Then
             SetBaseClassErrorCode(eProcessFoldersErrorCodes.InvalidInputFolderPath)

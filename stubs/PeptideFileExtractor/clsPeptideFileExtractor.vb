@@ -17,17 +17,17 @@ Public Class clsPeptideFileExtractor
         Public MakeIRRFile As Boolean
         Public MakeNLIFile As Boolean
         Public DestinationDirectory As String
+        Friend SourceFolderPath As String
         Friend RootFileName As String
-        Private mSourceFolderPath As String
 
         Public Sub New(ByVal sourceFolderPath As String, ByVal rootFileName As String)
-            mSourceFolderPath = sourceFolderPath
+            Me.SourceFolderPath = sourceFolderPath
             Me.RootFileName = rootFileName
         End Sub
 
         Friend ReadOnly Property CatOutFilePath() As String
             Get
-                Return Path.Combine(mSourceFolderPath, RootFileName & "_out.txt")
+                Return Path.Combine(SourceFolderPath, RootFileName & "_out.txt")
             End Get
         End Property
 
