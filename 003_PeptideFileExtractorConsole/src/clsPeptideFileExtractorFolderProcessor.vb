@@ -52,6 +52,7 @@ Public Class clsPeptideFileExtractorFolderProcessor
     Private WithEvents mLogFileAutoFlushTimer As System.Timers.Timer
     Private mLogFileStreamWriter As StreamWriter
     Private mLogFileMessageWaiting As Boolean
+    Private ReadOnly mLogFileLock As New Object       ' The flush timer runs on a pool thread; every use of the writer takes this lock
     Protected Const AUTO_FLUSH_INTERVAL_SECONDS As Integer = 10
 
     Private mDatasetNameFilter As String
@@ -139,10 +140,12 @@ Public Class clsPeptideFileExtractorFolderProcessor
     End Sub
 
     Private Sub AutoFlushLogTimerTimerHandler(ByVal sender As Object, ByVal e As ElapsedEventArgs) Handles mLogFileAutoFlushTimer.Elapsed
-        If Not mLogFileStreamWriter Is Nothing AndAlso mLogFileMessageWaiting Then
-            mLogFileStreamWriter.Flush()
-            mLogFileMessageWaiting = False
-        End If
+        SyncLock mLogFileLock
+            If Not mLogFileStreamWriter Is Nothing AndAlso mLogFileMessageWaiting Then
+                mLogFileStreamWriter.Flush()
+                mLogFileMessageWaiting = False
+            End If
+        End SyncLock
     End Sub
 
     Private Function ConstructLogFilePath() As String
@@ -333,11 +336,13 @@ Public Class clsPeptideFileExtractorFolderProcessor
 
             If blnSuccess Then
                 If Not blnLogFileExists Then
-                    mLogFileStreamWriter.WriteLine("Date" & ControlChars.Tab & _
-                   "FolderName" & ControlChars.Tab & _
-                   "MessageType" & ControlChars.Tab & _
-                   "Message" & ControlChars.Tab & _
-                   "Details")
+                    SyncLock mLogFileLock
+                        mLogFileStreamWriter.WriteLine("Date" & ControlChars.Tab & _
+                       "FolderName" & ControlChars.Tab & _
+                       "MessageType" & ControlChars.Tab & _
+                       "Message" & ControlChars.Tab & _
+                       "Details")
+                    End SyncLock
                 End If
             Else
                 SetErrorMessage("Error in InitializeLogFile: Error creating log file")
@@ -475,9 +480,11 @@ Public Class clsPeptideFileExtractorFolderProcessor
         ' low or because no log file is open.
         If eLogLevel <= mFileLogLevel AndAlso Not mLogFileStreamWriter Is Nothing Then
             ' Send the message to the log
-            mLogFileStreamWriter.WriteLine(GetTimeStamp() & ControlChars.Tab & strLogText)
+            SyncLock mLogFileLock
+                mLogFileStreamWriter.WriteLine(GetTimeStamp() & ControlChars.Tab & strLogText)
 
-            mLogFileMessageWaiting = True
+                mLogFileMessageWaiting = True
+            End SyncLock
 
             ' The flush timer is created on the first file write and then runs for the life of
             ' the object. Every 10 seconds it flushes, but only if something was written since
@@ -553,11 +560,13 @@ Public Class clsPeptideFileExtractorFolderProcessor
         Finally
             ' The log is closed here on every path, including failures. The final status line
             ' is written at verbose level just before closing.
-            If Not mLogFileStreamWriter Is Nothing Then
-                LogChange(Path.GetFileName(strInputFolderPath), "Status", "Processing complete", strInputFolderPath, eLogLevelConstants.VerboseLogging)
-                mLogFileStreamWriter.Close()
-                mLogFileStreamWriter = Nothing
-            End If
+            SyncLock mLogFileLock
+                If Not mLogFileStreamWriter Is Nothing Then
+                    LogChange(Path.GetFileName(strInputFolderPath), "Status", "Processing complete", strInputFolderPath, eLogLevelConstants.VerboseLogging)
+                    mLogFileStreamWriter.Close()
+                    mLogFileStreamWriter = Nothing
+                End If
+            End SyncLock
         End Try
 
         Return blnSuccess
