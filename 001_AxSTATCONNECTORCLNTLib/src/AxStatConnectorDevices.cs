@@ -98,9 +98,7 @@ namespace AxSTATCONNECTORCLNTLib
                 base.BackColor = value;
                 if (ocx != null)
                 {
-                    // GetOleColorFromColor returns an OLE colour as an int, and the control's
-                    // property is typed as an unsigned 32-bit value, hence the cast.
-                    ocx.BackColor = (uint)GetOleColorFromColor(value);
+                    ocx.BackColor = GetOleColorFromColor(value);
                 }
             }
         }
@@ -128,7 +126,7 @@ namespace AxSTATCONNECTORCLNTLib
                 {
                     throw new InvalidActiveXStateException("BorderColor", ActiveXInvokeKind.PropertySet);
                 }
-                ocx.BorderColor = (uint)GetOleColorFromColor(value);
+                ocx.BorderColor = GetOleColorFromColor(value);
             }
         }
 
@@ -151,7 +149,7 @@ namespace AxSTATCONNECTORCLNTLib
                 {
                     throw new InvalidActiveXStateException("FillColor", ActiveXInvokeKind.PropertySet);
                 }
-                ocx.FillColor = (uint)GetOleColorFromColor(value);
+                ocx.FillColor = GetOleColorFromColor(value);
             }
         }
 
@@ -202,7 +200,7 @@ namespace AxSTATCONNECTORCLNTLib
                 base.ForeColor = value;
                 if (ocx != null)
                 {
-                    ocx.ForeColor = (uint)GetOleColorFromColor(value);
+                    ocx.ForeColor = GetOleColorFromColor(value);
                 }
             }
         }
@@ -235,8 +233,7 @@ namespace AxSTATCONNECTORCLNTLib
             {
                 throw new InvalidActiveXStateException("GetGFX", ActiveXInvokeKind.MethodInvoke);
             }
-            ISGFX gfx = ocx.GetGFX();
-            return gfx;
+            return ocx.GetGFX();
         }
 
         protected override void AttachInterfaces()
