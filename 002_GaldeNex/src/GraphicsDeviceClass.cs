@@ -30,18 +30,18 @@ namespace GaldeNex
         /// colour through the caller's variable.
         /// </summary>
         [DispId(0x6803000F), MethodImpl(MethodImplOptions.InternalCall, MethodCodeType=MethodCodeType.Runtime), SpecialName]
-        public virtual extern void set_BackColor([In, Out, ComAliasName("stdole.OLE_COLOR")] ref uint p0);
+        public virtual extern void set_BackColor([In, Out, ComAliasName("stdole.OLE_COLOR")] ref uint value);
         [DispId(0x6803000E), MethodImpl(MethodImplOptions.InternalCall, MethodCodeType=MethodCodeType.Runtime), SpecialName][return: ComAliasName("stdole.OLE_COLOR")]
         public virtual extern uint get_BorderColor();
         [DispId(0x6803000E), MethodImpl(MethodImplOptions.InternalCall, MethodCodeType=MethodCodeType.Runtime), SpecialName]
-        public virtual extern void set_BorderColor([In, Out, ComAliasName("stdole.OLE_COLOR")] ref uint p0);
+        public virtual extern void set_BorderColor([In, Out, ComAliasName("stdole.OLE_COLOR")] ref uint value);
         [DispId(0x6803000D), MethodImpl(MethodImplOptions.InternalCall, MethodCodeType=MethodCodeType.Runtime), SpecialName][return: ComAliasName("stdole.OLE_COLOR")]
         public virtual extern uint get_FillColor();
         [DispId(0x6803000D), MethodImpl(MethodImplOptions.InternalCall, MethodCodeType=MethodCodeType.Runtime), SpecialName]
-        public virtual extern void set_FillColor([In, Out, ComAliasName("stdole.OLE_COLOR")] ref uint p0);
+        public virtual extern void set_FillColor([In, Out, ComAliasName("stdole.OLE_COLOR")] ref uint value);
         [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType=MethodCodeType.Runtime), DispId(0x6803000C), SpecialName][return: ComAliasName("stdole.OLE_COLOR")]
         public virtual extern uint get_ForeColor();
         [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType=MethodCodeType.Runtime), DispId(0x6803000C), SpecialName]
-        public virtual extern void set_ForeColor([In, Out, ComAliasName("stdole.OLE_COLOR")] ref uint p0);
+        public virtual extern void set_ForeColor([In, Out, ComAliasName("stdole.OLE_COLOR")] ref uint value);
     }
 }
