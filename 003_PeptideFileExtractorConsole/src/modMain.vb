@@ -34,7 +34,7 @@ Module modMain
 		Dim objPeptideFileExtractor As clsPeptideFileExtractorFolderProcessor
 
 		Dim intReturnCode As Integer
-		Dim intHyphenIndex As Integer
+		Dim intBackslashIndex As Integer
 
 		intReturnCode = 0
 		mInputFolderPath = String.Empty
@@ -80,16 +80,16 @@ Module modMain
 
 				' Look for backslashes in mDatasetNameFilter
 				' If found, update mInputFolderPath with the text before the backslash, and update mDatasetNameFilter with the text after
-				intHyphenIndex = mDatasetNameFilter.LastIndexOf("\")
-				If intHyphenIndex >= 0 Then
+				intBackslashIndex = mDatasetNameFilter.LastIndexOf("\")
+				If intBackslashIndex >= 0 Then
 					' A leading backslash with no /I means the root of the drive holding the
 					' executable.
-					If intHyphenIndex = 0 Then
+					If intBackslashIndex = 0 Then
 						If mInputFolderPath.Length = 0 Then
 							mInputFolderPath = System.IO.Path.GetPathRoot(System.Reflection.Assembly.GetExecutingAssembly().Location)
 						End If
 					Else
-						Dim strNewFolderPath As String = mDatasetNameFilter.Substring(0, intHyphenIndex)
+						Dim strNewFolderPath As String = mDatasetNameFilter.Substring(0, intBackslashIndex)
 
 						If mInputFolderPath.Length = 0 Then
 							mInputFolderPath = String.Copy(strNewFolderPath)
@@ -98,7 +98,7 @@ Module modMain
 						End If
 					End If
 
-					mDatasetNameFilter = mDatasetNameFilter.Substring(intHyphenIndex + 1)
+					mDatasetNameFilter = mDatasetNameFilter.Substring(intBackslashIndex + 1)
 				End If
 
 				' Remove _out.txt from mDatasetNameFilter if present
